@@ -1,0 +1,13 @@
+Imports Utilities.Classes.Core
+
+Namespace Events
+
+    ''' <summary>
+    ''' Integer payload; UIThread subscribers run synchronously, since no context reaches it.
+    ''' </summary>
+    Public Class HistoricalIndexExportProgressChanged
+        Inherits PubSubEvent(Of Integer)
+
+    End Class
+
+End Namespace

@@ -1,0 +1,13 @@
+Imports Utilities.Classes.Core
+
+Namespace Events
+
+    ''' <summary>
+    ''' Boolean payload; one shared instance per aggregator via GetEvent.
+    ''' </summary>
+    Public Class SVQRemovalReportBackgroundWorkerCancelled
+        Inherits PubSubEvent(Of Boolean)
+
+    End Class
+
+End Namespace
