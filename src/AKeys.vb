@@ -1,3 +1,4 @@
+Namespace OptionKeys
 Public MustInherit Class AKeys(Of T)
 #Region " Members "
     Protected Shared _instance As T = Nothing
@@ -19,3 +20,4 @@ Public MustInherit Class AKeys(Of T)
     End Property
 #End Region
 End Class
+End Namespace

@@ -1,6 +1,6 @@
 Imports Utilities.Contracts
 
-Namespace Keys
+Namespace OptionKeys
     ''' <summary>
     ''' Every caller shares the single instance from Instance; the values never change after
     ''' creation.
@@ -34,7 +34,7 @@ Namespace Keys
 
         Public ReadOnly Property eRecordingSubPath As String Implements Contracts.IResourceKeys.eRecordingSubPath
             Get
-                Return "\eRecording'"
+                Return "\eRecording"
             End Get
         End Property
 
