@@ -24,11 +24,10 @@ Public Class Repository
 	''' <remarks></remarks>
 	Public Shared Sub CreateConnectionString(serverName As String, databaseName As String, userName As String, password As String)
 		Dim cstring = New SqlConnectionStringBuilder()
-		cstring.DataSource = serverName
 		cstring.IntegratedSecurity = False
 		cstring.InitialCatalog = databaseName
-		' DBMSSOCN selects the TCP/IP network library.
-		cstring.NetworkLibrary = "DBMSSOCN"
+		' The tcp: prefix selects the TCP/IP network library (DBMSSOCN).
+		cstring.DataSource = "tcp:" & serverName
 		cstring.UserID = userName
 		cstring.Password = password
 		My.Settings.DefaultConnectionString = cstring.ConnectionString

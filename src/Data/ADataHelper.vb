@@ -31,11 +31,11 @@ Namespace Data
             Get
                 Try
                     ' Each call returns a new, already opened connection built from the captured
-                    ' string. The caller owns it and must dispose it. The shared field only keeps
-                    ' the latest one.
-                    _connection = New SqlConnection(_connection.ConnectionString)
-                    _connection.Open()
-                    Return _connection
+                    ' string. The caller owns it and must dispose it, so the shared field, which
+                    ' holds that string, is never handed out.
+                    Dim connection = New SqlConnection(_connection.ConnectionString)
+                    connection.Open()
+                    Return connection
                 Catch ex As Exception
                     ' Any failure to open is rethrown as this one exception type, with the
                     ' original as InnerException.
