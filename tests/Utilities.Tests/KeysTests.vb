@@ -15,10 +15,10 @@ Public Class KeysTests
 
     <Fact>
     Public Sub InstanceIsSharedUntilSetToNothing()
-        Dim first = AKeys(Of FormattingKeys).Instance
-        Assert.Same(first, FormattingKeys.Instance)
-        FormattingKeys.Instance = Nothing
-        Assert.NotSame(first, FormattingKeys.Instance)
+        Dim first = AKeys(Of FeeInputCodeKeys).Instance
+        Assert.Same(first, FeeInputCodeKeys.Instance)
+        FeeInputCodeKeys.Instance = Nothing
+        Assert.NotSame(first, FeeInputCodeKeys.Instance)
     End Sub
 
 End Class
