@@ -188,20 +188,21 @@ Public Module FormattingExtensions
             Dim timeN As String = ""
             Dim timeNColon As String = ""
             If (timeToFormat.IndexOf(":") > 0) And (timeToFormat.IndexOf("am") + timeToFormat.IndexOf("AM") +
-                timeToFormat.IndexOf("pm") + timeToFormat.IndexOf("PM")) > 0 And timeToFormat.Length >= 7 And timeToFormat.Length < 10 Then
+                timeToFormat.IndexOf("pm") + timeToFormat.IndexOf("PM")) > 0 And timeToFormat.Length >= 7 And timeToFormat.Length < 10 And
+                timeToFormat.IndexOf(":") = timeToFormat.LastIndexOf(":") Then
                 ' no seconds specified
                 Modifier = Right(timeToFormat, 2).ToUpper
-                ' Adds zero seconds before the marker and assumes one separator character before
-                ' it. For example, "8:37 pm" becomes "8:37:00 PM", which then passes the seconds
-                ' check below.
-                timeToFormat = timeToFormat.Substring(0, timeToFormat.Length - 3) + ":00 " + Modifier
+                ' Adds zero seconds before the marker, with or without a space before it. For
+                ' example, "8:37 pm" and "8:37pm" become "8:37:00 PM", which then passes the
+                ' seconds check below.
+                timeToFormat = timeToFormat.Substring(0, timeToFormat.Length - 2).TrimEnd() + ":00 " + Modifier
             End If
             ' First Case = Seconds specified
             If (timeToFormat.LastIndexOf(":") > 0) And (timeToFormat.IndexOf("am") + timeToFormat.IndexOf("AM") +
-                timeToFormat.IndexOf("pm") + timeToFormat.IndexOf("PM")) > 0 And timeToFormat.Length >= 10 Then
+                timeToFormat.IndexOf("pm") + timeToFormat.IndexOf("PM")) > 0 And timeToFormat.Length >= 9 Then
                 Modifier = Right(timeToFormat, 2).ToUpper
 
-                timeToFormat = timeToFormat.Substring(0, timeToFormat.Length - 3)
+                timeToFormat = timeToFormat.Substring(0, timeToFormat.Length - 2).TrimEnd()
                 timeN = Right(timeToFormat, (timeToFormat.Length) - (timeToFormat.LastIndexOf(":") + 1))
                 timeNColon = timeToFormat.Substring(0, timeToFormat.Length - (timeN.Length + 1))
 
@@ -209,6 +210,8 @@ Public Module FormattingExtensions
                 Minutes = Mid(timeNColon, timeNColon.IndexOf(":") + 2, 2)
 
             End If
+            ' A plain H:MM or HH:MM time gets zero seconds, so the digit-only cases below never read it.
+            If timeToFormat Like "#:##" Or timeToFormat Like "##:##" Then timeToFormat &= ":00"
             ' Second Case only Hours specified e.g. 837 for 8:37 am or 1154 for 11:54
             If (timeToFormat.Length = 5) Then
                 Hours = Left(timeToFormat, 1)
@@ -369,7 +372,7 @@ Public Module FormattingExtensions
         For Each matchtag As Text.RegularExpressions.Match In regEx.Matches(formattableText)
             Dim onlyTag As String = matchtag.Value
             ' getting require padding if there is one.
-            Dim requiredpadding As Integer = CInt(Val(digitRegEx.Match(onlyTag).Value))
+            Dim requiredpadding As Integer = CInt(Val(digitRegEx.Match(matchtag.Groups(1).Value).Value))
             Dim newValue As String
 
             ' PadLeft never cuts. A value longer than the padding goes in whole, so "[C:2]" with

@@ -87,8 +87,8 @@ Public Class RepositoryTests
                      {"837", "1154", "01:15", "8:37 pm", "2500"}.Select(Function(time) time.AutoFormatTime()))
         StandInDatabase.AddOption(FormattingKeys.Instance.UseLongTimeFormat, "yes")
         Try
-            Assert.Equal({"8:37:15 PM", "8:37:00 AM", "8:37:15 AM"},
-                         {"8:37:15 pm", "8:37 am", "83715"}.Select(Function(time) time.AutoFormatTime()))
+            Assert.Equal({"8:37:15 PM", "8:37:00 AM", "8:37:15 AM", "10:37:00 PM", "10:37:00 AM"},
+                         {"8:37:15 pm", "8:37 am", "83715", "10:37pm", "10:37"}.Select(Function(time) time.AutoFormatTime()))
         Finally
             Repository.Options.DeleteOptionRow(FormattingKeys.Instance.UseLongTimeFormat)
         End Try
