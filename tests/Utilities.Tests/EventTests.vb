@@ -66,10 +66,12 @@ Public Class EventTests
         filterChanged.Publish("gone")
         Assert.Equal({"kept"}, recorder.Received)
 
-        ' A weak subscription matches any delegate of the same method and target.
+        ' A weak or strong subscription matches any delegate of the same method and target.
         Dim listener As New Recorder()
-        filterChanged.Subscribe(AddressOf listener.Record)
-        filterChanged.Unsubscribe(AddressOf listener.Record)
+        For Each keepAlive In {False, True}
+            filterChanged.Subscribe(AddressOf listener.Record, keepSubscriberReferenceAlive:=keepAlive)
+            filterChanged.Unsubscribe(AddressOf listener.Record)
+        Next
         filterChanged.Publish("after")
         Assert.Empty(listener.Received)
     End Sub

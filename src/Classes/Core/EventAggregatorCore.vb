@@ -99,7 +99,7 @@ Namespace Classes.Core
         End Function
 
         Public Overrides Function Matches(action As Action(Of T)) As Boolean
-            Return _action Is action
+            Return _action.Equals(action)
         End Function
 
     End Class

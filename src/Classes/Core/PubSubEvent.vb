@@ -55,8 +55,7 @@ Namespace Classes.Core
         End Sub
 
         ''' <summary>
-        ''' A strong subscription matches only the same delegate instance. A weak one matches when
-        ''' both method and target are the same.
+        ''' A strong or weak subscription matches when both method and target are the same.
         ''' </summary>
         Public Sub Unsubscribe(action As Action(Of TPayload))
 
