@@ -141,7 +141,7 @@ Namespace Data
                 End If
                 Return reader.GetDecimal(index)
             Catch ex As Exception
-                '' This method SHOULD be called in a safe way.
+                Throw New Exception("A Data Error occurred on Column: " & reader.GetName(index), ex)
             End Try
         End Function
 
@@ -156,7 +156,7 @@ Namespace Data
                 End If
                 Return reader.GetDecimal(index)
             Catch ex As Exception
-                '' This should be called in a safe way.
+                Throw New Exception("A Data Error occurred on Column: " & reader.GetName(index), ex)
             End Try
 
         End Function

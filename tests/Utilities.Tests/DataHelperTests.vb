@@ -74,6 +74,11 @@ Public Class Shelf
         Delete("DELETE FROM Shelf WHERE ItemID = @Id", Parameters("@Id", id))
     End Sub
 
+    Public Function NameAsDecimal(id As Integer, nullable As Boolean) As Decimal
+        Return GetSingleItemQuery(Of Decimal)("SELECT Name FROM Shelf WHERE ItemID = @Id",
+            Function(reader) If(nullable, GetNullableDecimal(reader, 0), GetDecimal(reader, 0)), New SqlParameter("@Id", id))
+    End Function
+
     Public Function Scalar(query As String) As Object
         Return GetScalarItemQuery(Of Object)(query)
     End Function
@@ -126,6 +131,16 @@ Public Class DataHelperTests
                      {item.Name, item.Price.ToString(), item.OnLoan.ToString(), item.Added.ToString("s"), item.Kind.ToString()})
         Assert.Null(item.Returned)
         Assert.DoesNotContain(Nothing, Shelf.Names())
+        Shelf.Remove(id)
+    End Sub
+
+    <Fact>
+    Public Sub DecimalGettersReportAColumnTheyCannotRead()
+        Dim id = Shelf.Add("Atlas", 12.5D, False, Date.Today, ShelfKind.Book)
+        For Each nullable In {False, True}
+            Dim failure = Assert.Throws(Of Exception)(Function() Shelf.NameAsDecimal(id, nullable))
+            Assert.Contains("Name", failure.Message)
+        Next
         Shelf.Remove(id)
     End Sub
 
