@@ -66,10 +66,11 @@ Public Module Extensions
             bOut = 0
             bMask = 128
             For x As Integer = 0 To nHeight - 1
-                ' Mimic RGB to monochrome conversion - gimp docs.
+                ' Mimic RGB to monochrome conversion - gimp docs. The bytes of a pixel are
+                ' blue, green, red and alpha; alpha is left out.
                 nValG = CType(vals(iIn + 1), Integer)
-                nValB = CType(vals(iIn + 2), Integer)
-                nValA = CType(vals(iIn + 3), Integer)
+                nValB = CType(vals(iIn), Integer)
+                nValA = CType(vals(iIn + 2), Integer)
                 nVal = nValG + nValB + nValA
                 If nVal > nThreshold Then bOut += CByte(bMask)
                 ' Bits are packed high bit first, eight pixels to a byte. The byte is written and
@@ -111,12 +112,13 @@ Public Module Extensions
         Dim actualBitmap As Bitmap = image
         ' Re-encodes the input as BMP and reloads it, then disposes the input. The result is never
         ' the caller's instance.
-        Using ms As New MemoryStream
-            Dim bitmapAsByteArray() As Byte = image.AsArray
-            ms.Write(bitmapAsByteArray, 0, bitmapAsByteArray.Length)
-            actualBitmap = CType(Drawing.Image.FromStream(ms), Bitmap)
-            image.Dispose() : image = Nothing
-        End Using
+        ' The stream stays open, as the reloaded bitmap needs it for its lifetime.
+        Dim ms As New MemoryStream
+        Dim bitmapAsByteArray() As Byte = image.AsArray
+        ms.Write(bitmapAsByteArray, 0, bitmapAsByteArray.Length)
+        ms.Position = 0
+        actualBitmap = CType(Drawing.Image.FromStream(ms), Bitmap)
+        image.Dispose() : image = Nothing
 
         If actualBitmap.Width > MaxWidth Then scaleWidth = CType((MaxWidth / actualBitmap.Width), Decimal)
         If actualBitmap.Height > MaxHeight Then scaleHeight = CType((MaxHeight / actualBitmap.Height), Decimal)
@@ -132,6 +134,7 @@ Public Module Extensions
             graphic.InterpolationMode = InterpolationMode.HighQualityBilinear
             graphic.DrawImage(actualBitmap, New Rectangle(0, 0, newBitmap.Width, newBitmap.Height), 0, 0, actualBitmap.Width, actualBitmap.Height, GraphicsUnit.Pixel)
             graphic.Dispose()
+            actualBitmap.Dispose()
             Return newBitmap
         End If
         Return actualBitmap
@@ -161,10 +164,11 @@ Public Module Extensions
 
     <System.Runtime.CompilerServices.Extension()>
     Public Function ToImage(ByVal array As Byte()) As Bitmap
-        Using ms As New MemoryStream
-            ms.Write(array, 0, array.Length)
-            Return CType(Drawing.Image.FromStream(ms), Bitmap)
-        End Using
+        ' The stream stays open, as the bitmap needs it for its lifetime.
+        Dim ms As New MemoryStream
+        ms.Write(array, 0, array.Length)
+        ms.Position = 0
+        Return CType(Drawing.Image.FromStream(ms), Bitmap)
     End Function
 
     <System.Runtime.CompilerServices.Extension()>
@@ -173,6 +177,7 @@ Public Module Extensions
         Dim newBitMap As New System.Drawing.Bitmap(unlockedImage.Width, unlockedImage.Height)
         Dim UnlockGraphic As Graphics = Graphics.FromImage(newBitMap)
         UnlockGraphic.DrawImage(unlockedImage, New Rectangle(0, 0, newBitMap.Width, newBitMap.Height), 0, 0, unlockedImage.Width, unlockedImage.Height, GraphicsUnit.Pixel)
+        UnlockGraphic.Dispose()
         ' The original is disposed once it has been drawn into the new bitmap.
         unlockedImage.Dispose()
         Return newBitMap

@@ -64,11 +64,11 @@ Friend Module Extensions
             mask = 128
 
             For x As Integer = 0 To width - 1
-                b = tmpBuffer(d + 1)
-                Dim c2 As Integer = tmpBuffer(d + 2)
-                Dim a As Integer = tmpBuffer(d + 3)
-                ' Sums bytes 1 to 3 of the pixel; above 500 the bit is set, e.g. 200+200+255=655
-                ' sets it.
+                b = tmpBuffer(d)
+                Dim c2 As Integer = tmpBuffer(d + 1)
+                Dim a As Integer = tmpBuffer(d + 2)
+                ' Sums the blue, green and red bytes 0 to 2 of the pixel, leaving out alpha; above
+                ' 500 the bit is set, e.g. 200+200+255=655 sets it.
                 Dim t As Integer = b + c2 + a
 
                 If t > limit Then
@@ -112,13 +112,14 @@ Friend Module Extensions
         Dim resizeImage As Bitmap = image
 
         ' Re-decodes from BMP bytes so the input can be disposed here.
-        Using ms As New MemoryStream
-            Dim bytes As Byte() = AsArray(image)
-            ms.Write(bytes, 0, bytes.Length)
-            resizeImage = System.Drawing.Image.FromStream(ms)
-            image.Dispose()
-            image = Nothing
-        End Using
+        ' The stream stays open, as the reloaded bitmap needs it for its lifetime.
+        Dim ms As New MemoryStream
+        Dim bytes As Byte() = AsArray(image)
+        ms.Write(bytes, 0, bytes.Length)
+        ms.Position = 0
+        resizeImage = System.Drawing.Image.FromStream(ms)
+        image.Dispose()
+        image = Nothing
 
         If resizeImage.Width > MaxWidth Then ratioX = MaxWidth / resizeImage.Width
         If resizeImage.Height > MaxHeight Then ratioY = MaxHeight / resizeImage.Height
@@ -134,6 +135,7 @@ Friend Module Extensions
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBilinear
             g.DrawImage(resizeImage, New Rectangle(0, 0, newImage.Width, newImage.Height), 0, 0, resizeImage.Width, resizeImage.Height, GraphicsUnit.Pixel)
             g.Dispose()
+            resizeImage.Dispose()
             Return newImage
         Else
             Return resizeImage
@@ -149,10 +151,11 @@ Friend Module Extensions
 
     <System.Runtime.CompilerServices.Extension()> _
     Public Function ToImage(array As Byte()) As Bitmap
-        Using ms As New MemoryStream()
-            ms.Write(array, 0, array.Length)
-            Return Image.FromStream(ms)
-        End Using
+        ' The stream stays open, as the bitmap needs it for its lifetime.
+        Dim ms As New MemoryStream()
+        ms.Write(array, 0, array.Length)
+        ms.Position = 0
+        Return Image.FromStream(ms)
     End Function
 
     ''' <summary>
@@ -165,6 +168,7 @@ Friend Module Extensions
         Dim result = New Bitmap(image.Width, image.Height)
         Dim g As Graphics = Graphics.FromImage(result)
         g.DrawImage(image, New Rectangle(0, 0, result.Width, result.Height), 0, 0, image.Width, image.Height, GraphicsUnit.Pixel)
+        g.Dispose()
         image.Dispose()
         Return result
     End Function

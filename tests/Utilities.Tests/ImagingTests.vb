@@ -51,9 +51,13 @@ Public Class ImagingTests
 
     <Fact>
     Public Sub BitonalSetsAPixelOnlyAboveTheThreshold()
-        ' Green, red and alpha bytes are summed: 122 + 123 + 255 = 500 stays dark, 501 turns light.
-        Dim image = Bitmap(2, 1, Function(x) Color.FromArgb(255, 123, 122 + x, 0))
-        Assert.Equal(&H40, FirstRow(image.ToBitonal())(0))
+        ' Red, green and blue bytes are summed: 123 + 122 + 255 = 500 stays dark, 501 turns light,
+        ' and so does yellow: 200 + 200 + 0 stays dark.
+        Dim colors = {Color.FromArgb(123, 122, 255), Color.FromArgb(123, 123, 255), Color.FromArgb(200, 200, 0)}
+        Assert.Equal(&H40, FirstRow(Bitmap(3, 1, Function(x) colors(x)).ToBitonal())(0))
+        ' The Friend copy in Imaging follows the same rule.
+        Dim friendCopy = GetType(BinaryTiffConverter).Assembly.GetType("Utilities.Imaging.Extensions")
+        Assert.Equal(&H40, FirstRow(CType(friendCopy.GetMethod("ToBitonal").Invoke(Nothing, {Bitmap(3, 1, Function(x) colors(x))}), Bitmap))(0))
     End Sub
 
     <Fact>
