@@ -1,10 +1,6 @@
 Imports System.Data.Common
 Imports System.Data.SqlClient
 Imports System.Data
-Imports System.Data.Sql
-Imports System.Runtime.CompilerServices
-Imports System.Runtime.InteropServices
-Imports System.Security.Permissions
 Namespace Data
     Public MustInherit Class ADataHelper
         ''' <summary>
@@ -58,12 +54,10 @@ Namespace Data
             ' without affecting concurrent queries.
             Return New SqlConnection(_connection.ConnectionString)
         End Function
-        Private Function createBaseAdapter(commandText As String) As Object
-            Dim dt As New DataTable
+        Private Function createBaseAdapter(commandText As String) As DbDataAdapter
             ' This adapter builds its own connection from the string. Fill opens and closes that
             ' connection itself.
-            Dim adapter = New SqlDataAdapter(commandText, _connection.ConnectionString)
-            Return adapter
+            Return New SqlDataAdapter(commandText, _connection.ConnectionString)
         End Function
         ''' <summary>
         '''   if the Query is a stored procedure, you can use a Command object to pass
@@ -298,12 +292,11 @@ Namespace Data
 
             Try
                 Using conn = createBaseConnection()
-                    Using command = CreateBaseCommand(query, listOfParameters, conn)
+                    Using command = createBaseCommand(query, listOfParameters, conn)
                         ' The connection is opened only after the command is bound to it. It is
                         ' closed again when the outer Using ends.
                         conn.Open()
-                        Dim reader = command.ExecuteReader()
-                        Using reader
+                        Using reader = command.ExecuteReader()
                             While reader.Read()
                                 If objectCreator IsNot Nothing Then
                                     results.Add(objectCreator(reader))
@@ -365,10 +358,9 @@ Namespace Data
             Dim result As T
             Try
                 Using conn = createBaseConnection()
-                    Using command = CreateBaseCommand(query, listOfParameters, conn)
+                    Using command = createBaseCommand(query, listOfParameters, conn)
                         conn.Open()
-                        Dim reader = command.ExecuteReader()
-                        Using reader
+                        Using reader = command.ExecuteReader()
                             If reader.Read() Then
                                 If objectCreator IsNot Nothing Then
                                     result = objectCreator(reader)
@@ -416,25 +408,22 @@ Namespace Data
         ''' gives default(T).
         ''' </summary>
         Protected Function GetScalarItemQuery(Of T)(query As String) As T
-            Dim result = executeScalar(query, Nothing)
-            Return CType(result, T)
+            Return CType(executeScalar(query, Nothing), T)
         End Function
         Protected Function GetScalarItemQuery(Of T)(query As String, parameter As IDbDataParameter) As T
             Dim listOfParameters = New List(Of IDbDataParameter)
             listOfParameters.Add(parameter)
-            Dim result = executeScalar(query, listOfParameters)
-            Return CType(result, T)
+            Return CType(executeScalar(query, listOfParameters), T)
         End Function
         Protected Function GetScalarItemQuery(Of T)(query As String, listOfParameters As List(Of IDbDataParameter)) As T
-            Dim result = executeScalar(query, listOfParameters)
-            Return CType(result, T)
+            Return CType(executeScalar(query, listOfParameters), T)
         End Function
 
         Private Function executeScalar(query As String, listOfParameters As List(Of IDbDataParameter)) As Object
             Dim result As Object = Nothing
             Try
                 Using conn = createBaseConnection()
-                    Using command = CreateBaseCommand(query, listOfParameters, conn)
+                    Using command = createBaseCommand(query, listOfParameters, conn)
                         conn.Open()
                         result = command.ExecuteScalar()
                     End Using

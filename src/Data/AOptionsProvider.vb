@@ -1,6 +1,3 @@
-Imports System.Configuration
-Imports System.Security
-
 Namespace Data
     ''' <summary>
     ''' Contract for reading and writing the Options table. Repository.Options creates the concrete

@@ -1,5 +1,4 @@
 Imports System.Data
-Imports System.Security
 
 Namespace Data
     ''' <summary>
@@ -51,19 +50,15 @@ Namespace Data
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Overrides Function GetValueFromOptions(userId As Integer, keyName As String) As String
-            Dim listOfParameters As List(Of IDbDataParameter)
-            Dim value As String
             Dim parameter = New Parameter("@KeyName", DbType.String, keyName)
             Dim parameters = New List(Of IDbDataParameter)()
             parameters.Add(parameter)
             parameter = New Parameter("@UserID", DbType.Int32, userId)
             parameters.Add(parameter)
-            listOfParameters = parameters
 
             ' Matches only this user's row. A user with no row gets Nothing, with no fallback to
             ' another row.
-            value = GetSingleItemQuery(Of String)("SELECT OptionValue From Options WHERE OptionKey = @KeyName AND UserID = @UserID", listOfParameters)
-            Return value
+            Return GetSingleItemQuery(Of String)("SELECT OptionValue From Options WHERE OptionKey = @KeyName AND UserID = @UserID", parameters)
         End Function
         ''' <summary>
         ''' Get an Options value from the platform Options Table.
@@ -72,13 +67,10 @@ Namespace Data
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Overrides Function GetValueFromOptions(keyName As String) As String
-            Dim spParameter As IDbDataParameter
-            Dim value As String
-            spParameter = New Parameter("@KeyName", DbType.String, keyName)
+            Dim parameter As IDbDataParameter = New Parameter("@KeyName", DbType.String, keyName)
             ' There is no UserID filter and no ORDER BY. If several rows share the key, which row
             ' comes back is not defined.
-            value = GetSingleItemQuery(Of String)("SELECT OptionValue From Options WHERE OptionKey = @KeyName", spParameter)
-            Return value
+            Return GetSingleItemQuery(Of String)("SELECT OptionValue From Options WHERE OptionKey = @KeyName", parameter)
         End Function
         ''' <summary>
         ''' Delete an Option by the Key Provided.
@@ -98,8 +90,6 @@ Namespace Data
         ''' <param name="optionKey"></param>
         ''' <remarks></remarks>
         Public Overrides Sub ChangeOptionsValue(newValue As String, optionKey As String, userId As Integer, auditUser As String)
-            Dim listOfParameters As List(Of IDbDataParameter)
-
             Dim parameter = New Parameter("@OptionValue", DbType.String, newValue)
             Dim parameters = New List(Of IDbDataParameter)()
             parameters.Add(parameter)
@@ -112,17 +102,14 @@ Namespace Data
             ' The timestamp is the application machine's local time, not the database server's.
             parameter = New Parameter("@LastModifiedAt", DbType.DateTime, DateTime.Now)
             parameters.Add(parameter)
-            listOfParameters = parameters
             ' Only updates an existing row for this key and user. If none matches, nothing is
             ' written and no row is inserted.
-            Update("UPDATE Options Set OptionValue = @OptionValue, LastModifiedBy = @LastModifiedBy, LastModifiedAt = @LastModifiedAt WHERE OptionKey = @OptionKey AND UserID = @UserID", listOfParameters)
+            Update("UPDATE Options Set OptionValue = @OptionValue, LastModifiedBy = @LastModifiedBy, LastModifiedAt = @LastModifiedAt WHERE OptionKey = @OptionKey AND UserID = @UserID", parameters)
         End Sub
 
         Public Overrides Sub ChangeOptionsValue(newValue As String, optionKey As String, auditUser As String)
-            Dim listOfParameters As List(Of IDbDataParameter)
-            Dim parameter As Parameter
             Dim parameters = New List(Of IDbDataParameter)()
-            parameter = New Parameter("@OptionValue", DbType.String, newValue)
+            Dim parameter = New Parameter("@OptionValue", DbType.String, newValue)
             parameters.Add(parameter)
             parameter = New Parameter("@OptionKey", DbType.String, optionKey)
             parameters.Add(parameter)
@@ -130,10 +117,9 @@ Namespace Data
             parameters.Add(parameter)
             parameter = New Parameter("@LastModifiedAt", DbType.DateTime, DateTime.Now)
             parameters.Add(parameter)
-            listOfParameters = parameters
             ' There is no UserID filter, so every row with this key is updated, including per-user
             ' rows.
-            Update("UPDATE Options Set OptionValue = @OptionValue, LastModifiedBy = @LastModifiedBy, LastModifiedAt = @LastModifiedAt WHERE OptionKey = @OptionKey", listOfParameters)
+            Update("UPDATE Options Set OptionValue = @OptionValue, LastModifiedBy = @LastModifiedBy, LastModifiedAt = @LastModifiedAt WHERE OptionKey = @OptionKey", parameters)
 
         End Sub
 

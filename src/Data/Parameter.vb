@@ -1,6 +1,4 @@
-Imports System
 Imports System.Data
-Imports System.Data.Common
 
 Namespace Data
     ''' <summary>
@@ -14,13 +12,13 @@ Namespace Data
         Private _name As String = String.Empty
         Private _value As Object = Nothing
         Private _type As DbType
-        Private _size As Integer =0
-        Private _scale As Byte =0
-        Private _precision As Byte =0
-        Private _sourceVersion As DataRowVersion =0
+        Private _size As Integer = 0
+        Private _scale As Byte = 0
+        Private _precision As Byte = 0
+        Private _sourceVersion As DataRowVersion = 0
         Private _sourceColumn As String = String.Empty
-        Private _isNullable As Boolean =false
-        Private _direction As System.Data.ParameterDirection =0
+        Private _isNullable As Boolean = False
+        Private _direction As System.Data.ParameterDirection = 0
 
         Public Property Value() As Object Implements System.Data.IDbDataParameter.Value
             Get
