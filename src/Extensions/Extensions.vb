@@ -20,7 +20,7 @@ Public Module Extensions
         If image.PixelFormat <> pf32bppPargb Then
             converted = New Bitmap(image.Width, image.Height, pf32bppPargb)
             converted.SetResolution(image.HorizontalResolution, image.VerticalResolution)
-            Using g As System.Drawing.Graphics = Graphics.FromImage(converted)
+            Using g As Graphics = Graphics.FromImage(converted)
                 g.DrawImageUnscaled(image, 0, 0)
             End Using
         Else
@@ -31,7 +31,7 @@ Public Module Extensions
         image.Dispose()
 
         ' Read image data.
-        Dim data As System.Drawing.Imaging.BitmapData = converted.LockBits(
+        Dim data As BitmapData = converted.LockBits(
            New Rectangle(0, 0, converted.Width, converted.Height),
            ImageLockMode.[ReadOnly],
            converted.PixelFormat)
@@ -45,7 +45,7 @@ Public Module Extensions
         bitonal.SetResolution(converted.HorizontalResolution, converted.VerticalResolution)
 
         ' Get access to output image data.
-        Dim bitonalData As System.Drawing.Imaging.BitmapData = bitonal.LockBits(
+        Dim bitonalData As BitmapData = bitonal.LockBits(
            New Rectangle(0, 0, bitonal.Width, bitonal.Height),
            ImageLockMode.[WriteOnly],
            PixelFormat.Format1bppIndexed)
@@ -54,24 +54,24 @@ Public Module Extensions
 
         ' Process image on a byte by byte basis (4 bytes represent a pixel).
         Dim iIn As Integer = 0, iOut As Integer = 0,
-            bOut As Byte = 0, bMask As Integer = 0, nWidth As Integer = converted.Height,
-            nHeight As Integer = converted.Width, nThreshold As Integer = 500, nVal As Integer = 0,
-            nValG As Integer, nValB As Integer, nValA As Integer
+            bOut As Byte = 0, bMask As Integer = 0, nHeight As Integer = converted.Height,
+            nWidth As Integer = converted.Width, nThreshold As Integer = 500, nVal As Integer = 0,
+            nValG As Integer, nValB As Integer, nValR As Integer
 
         ' The outer loop runs once per row of the converted image, and the inner loop once per
         ' pixel in that row.
-        For y As Integer = 0 To nWidth - 1
+        For y As Integer = 0 To nHeight - 1
             iIn = y * data.Stride
             iOut = y * bitonalData.Stride
             bOut = 0
             bMask = 128
-            For x As Integer = 0 To nHeight - 1
+            For x As Integer = 0 To nWidth - 1
                 ' Mimic RGB to monochrome conversion - gimp docs. The bytes of a pixel are
                 ' blue, green, red and alpha; alpha is left out.
-                nValG = CType(vals(iIn + 1), Integer)
-                nValB = CType(vals(iIn), Integer)
-                nValA = CType(vals(iIn + 2), Integer)
-                nVal = nValG + nValB + nValA
+                nValG = vals(iIn + 1)
+                nValB = vals(iIn)
+                nValR = vals(iIn + 2)
+                nVal = nValG + nValB + nValR
                 If nVal > nThreshold Then bOut += CByte(bMask)
                 ' Bits are packed high bit first, eight pixels to a byte. The byte is written and
                 ' reset after the lowest bit.
@@ -97,7 +97,7 @@ Public Module Extensions
         Marshal.Copy(bits, 0, bitonalData.Scan0, length)
         bitonal.UnlockBits(bitonalData)
 
-        If Not ((converted) Is (image)) Then
+        If converted IsNot image Then
             converted.Dispose()
         End If
 
@@ -109,7 +109,7 @@ Public Module Extensions
 
         Dim scaleWidth As Decimal = 1
         Dim scaleHeight As Decimal = 1
-        Dim actualBitmap As Bitmap = image
+        Dim actualBitmap As Bitmap
         ' Re-encodes the input as BMP and reloads it, then disposes the input. The result is never
         ' the caller's instance.
         ' The stream stays open, as the reloaded bitmap needs it for its lifetime.
@@ -120,15 +120,15 @@ Public Module Extensions
         actualBitmap = CType(Drawing.Image.FromStream(ms), Bitmap)
         image.Dispose() : image = Nothing
 
-        If actualBitmap.Width > MaxWidth Then scaleWidth = CType((MaxWidth / actualBitmap.Width), Decimal)
-        If actualBitmap.Height > MaxHeight Then scaleHeight = CType((MaxHeight / actualBitmap.Height), Decimal)
+        If actualBitmap.Width > MaxWidth Then scaleWidth = CType(MaxWidth / actualBitmap.Width, Decimal)
+        If actualBitmap.Height > MaxHeight Then scaleHeight = CType(MaxHeight / actualBitmap.Height, Decimal)
 
         ' The smaller ratio keeps the aspect ratio. For example, 2000x1000 into a 1000x1000 limit
         ' gives 0.5 and a 1000x500 result.
         Dim scale = Math.Min(scaleWidth, scaleHeight)
         If scale < 1 Then
             ' The scaled copy is 24bpp, so any alpha channel is dropped.
-            Dim newBitmap = New Bitmap(Convert.ToInt32((actualBitmap.Width * scale)), Convert.ToInt32((actualBitmap.Height * scale)), PixelFormat.Format24bppRgb)
+            Dim newBitmap = New Bitmap(Convert.ToInt32(actualBitmap.Width * scale), Convert.ToInt32(actualBitmap.Height * scale), PixelFormat.Format24bppRgb)
             Dim graphic = Graphics.FromImage(newBitmap)
 
             graphic.InterpolationMode = InterpolationMode.HighQualityBilinear
@@ -142,9 +142,8 @@ Public Module Extensions
 
     <System.Runtime.CompilerServices.Extension()>
     Public Function AsArray(ByVal image As Bitmap) As Byte()
-        Using imageStream As New System.IO.MemoryStream
-            Dim imageEncoding = System.Drawing.Imaging.ImageFormat.Bmp
-            image.Save(imageStream, imageEncoding)
+        Using imageStream As New MemoryStream
+            image.Save(imageStream, ImageFormat.Bmp)
             Return imageStream.ToArray
         End Using
     End Function
@@ -158,8 +157,7 @@ Public Module Extensions
     <System.Runtime.CompilerServices.Extension()>
     Public Function AsArray(ByVal encodedImage As String) As Byte()
         ' Invalid Base64 throws a FormatException.
-        Dim encodedStringConvertedToArray As Byte() = Convert.FromBase64String(encodedImage)
-        Return encodedStringConvertedToArray
+        Return Convert.FromBase64String(encodedImage)
     End Function
 
     <System.Runtime.CompilerServices.Extension()>
@@ -173,13 +171,12 @@ Public Module Extensions
 
     <System.Runtime.CompilerServices.Extension()>
     Public Function ReleaseBitmapLock(ByVal original As Bitmap) As Bitmap
-        Dim unlockedImage = original
-        Dim newBitMap As New System.Drawing.Bitmap(unlockedImage.Width, unlockedImage.Height)
+        Dim newBitMap As New Bitmap(original.Width, original.Height)
         Dim UnlockGraphic As Graphics = Graphics.FromImage(newBitMap)
-        UnlockGraphic.DrawImage(unlockedImage, New Rectangle(0, 0, newBitMap.Width, newBitMap.Height), 0, 0, unlockedImage.Width, unlockedImage.Height, GraphicsUnit.Pixel)
+        UnlockGraphic.DrawImage(original, New Rectangle(0, 0, newBitMap.Width, newBitMap.Height), 0, 0, original.Width, original.Height, GraphicsUnit.Pixel)
         UnlockGraphic.Dispose()
         ' The original is disposed once it has been drawn into the new bitmap.
-        unlockedImage.Dispose()
+        original.Dispose()
         Return newBitMap
     End Function
 

@@ -26,15 +26,15 @@ Friend Module Extensions
         ' The caller's bitmap is unusable after this point.
         image.Dispose()
 
-        Dim tmpData As BitmapData = original.LockBits( _
+        Dim inputData As BitmapData = original.LockBits( _
             New Rectangle(0, 0, original.Width, original.Height), _
             ImageLockMode.[ReadOnly], _
             original.PixelFormat)
-        Dim inputBytes As Integer = tmpData.Stride * tmpData.Height
-        Dim tmpBuffer As Byte() = New Byte(inputBytes) {}
+        Dim byteCount As Integer = inputData.Stride * inputData.Height
+        Dim inputBuffer As Byte() = New Byte(byteCount) {}
 
-        Marshal.Copy(tmpData.Scan0, tmpBuffer, 0, inputBytes)
-        original.UnlockBits(tmpData)
+        Marshal.Copy(inputData.Scan0, inputBuffer, 0, byteCount)
+        original.UnlockBits(inputData)
 
         Dim result As New Bitmap(original.Width, original.Height, PixelFormat.Format1bppIndexed)
         result.SetResolution(original.HorizontalResolution, original.VerticalResolution)
@@ -43,12 +43,12 @@ Friend Module Extensions
             New Rectangle(0, 0, result.Width, result.Height), _
             ImageLockMode.[WriteOnly], _
             PixelFormat.Format1bppIndexed)
-        inputBytes = resData.Stride * resData.Height
-        Dim resBuffer As Byte() = New Byte(inputBytes) {}
-        Dim b As Byte = 0
-        Dim d As Integer = 0
-        Dim c As Integer = 0
-        Dim i As Byte = 0
+        byteCount = resData.Stride * resData.Height
+        Dim resBuffer As Byte() = New Byte(byteCount) {}
+        Dim blue As Byte = 0
+        Dim inputIndex As Integer = 0
+        Dim outputIndex As Integer = 0
+        Dim outputByte As Byte = 0
         Dim mask As Integer = 0
         Dim height As Integer = original.Height
         Dim width As Integer = original.Width
@@ -57,45 +57,45 @@ Friend Module Extensions
 
         For y As Integer = 0 To height - 1
             ' Rows are addressed by stride, not width, because each row may carry padding bytes.
-            d = y * tmpData.Stride
-            c = y * resData.Stride
-            i = 0
+            inputIndex = y * inputData.Stride
+            outputIndex = y * resData.Stride
+            outputByte = 0
             ' The leftmost pixel of each group of eight goes into the most significant bit.
             mask = 128
 
             For x As Integer = 0 To width - 1
-                b = tmpBuffer(d)
-                Dim c2 As Integer = tmpBuffer(d + 1)
-                Dim a As Integer = tmpBuffer(d + 2)
+                blue = inputBuffer(inputIndex)
+                Dim green As Integer = inputBuffer(inputIndex + 1)
+                Dim red As Integer = inputBuffer(inputIndex + 2)
                 ' Sums the blue, green and red bytes 0 to 2 of the pixel, leaving out alpha; above
                 ' 500 the bit is set, e.g. 200+200+255=655 sets it.
-                Dim t As Integer = b + c2 + a
+                Dim sum As Integer = blue + green + red
 
-                If t > limit Then
-                    i += CByte(mask)
+                If sum > limit Then
+                    outputByte += CByte(mask)
 
                 End If
 
                 If mask = 1 Then
-                    resBuffer(c) = i
-                    c += 1
-                    i = 0
+                    resBuffer(outputIndex) = outputByte
+                    outputIndex += 1
+                    outputByte = 0
                     mask = 128
                 Else
                     mask >>= 1
                 End If
 
-                d += 4
+                inputIndex += 4
             Next
 
             ' Stores a partly filled last byte, e.g. width 10 leaves 2 pixels in the top bits of
             ' the row's second byte.
             If mask <> 128 Then
-                resBuffer(c) = i
+                resBuffer(outputIndex) = outputByte
             End If
 
         Next
-        Marshal.Copy(resBuffer, 0, resData.Scan0, inputBytes)
+        Marshal.Copy(resBuffer, 0, resData.Scan0, byteCount)
         result.UnlockBits(resData)
 
         If original IsNot image Then
@@ -107,9 +107,9 @@ Friend Module Extensions
 
     <System.Runtime.CompilerServices.Extension()> _
     Public Function ScaleImage(image As Bitmap, MaxWidth As Integer, MaxHeight As Integer) As Bitmap
-        Dim ratioX As Decimal = New Decimal(1)
-        Dim ratioY As Decimal = New Decimal(1)
-        Dim resizeImage As Bitmap = image
+        Dim ratioX As Decimal = 1
+        Dim ratioY As Decimal = 1
+        Dim resizeImage As Bitmap
 
         ' Re-decodes from BMP bytes so the input can be disposed here.
         ' The stream stays open, as the reloaded bitmap needs it for its lifetime.
@@ -144,7 +144,7 @@ Friend Module Extensions
 
     Public Function AsArray(image As Bitmap) As Byte()
         Using ms As New MemoryStream()
-            image.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
+            image.Save(ms, ImageFormat.Bmp)
             Return ms.ToArray()
         End Using
     End Function
@@ -163,13 +163,11 @@ Friend Module Extensions
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()> _
     Public Function ReleaseBitmapLock(original As Bitmap) As Bitmap
-        Dim image = original
-
-        Dim result = New Bitmap(image.Width, image.Height)
+        Dim result = New Bitmap(original.Width, original.Height)
         Dim g As Graphics = Graphics.FromImage(result)
-        g.DrawImage(image, New Rectangle(0, 0, result.Width, result.Height), 0, 0, image.Width, image.Height, GraphicsUnit.Pixel)
+        g.DrawImage(original, New Rectangle(0, 0, result.Width, result.Height), 0, 0, original.Width, original.Height, GraphicsUnit.Pixel)
         g.Dispose()
-        image.Dispose()
+        original.Dispose()
         Return result
     End Function
 

@@ -5,8 +5,7 @@ Public Class ImageBase64Encoder : Implements IImageEncoder
     Public Function Encode(imageStream As IO.MemoryStream) As String Implements IImageEncoder.Encode
         Try
             ' ToArray copies the whole buffer whatever the stream position is.
-            Dim base64 As String = Convert.ToBase64String(imageStream.ToArray())
-            Return base64
+            Return Convert.ToBase64String(imageStream.ToArray())
         Catch ex As Exception
             Throw
         End Try
