@@ -11,17 +11,13 @@ Namespace Extensions
         <Extension()>
         Public Sub AddData(ByRef exception As Exception, ByVal dataKey As String, ByVal dataValue As String)
 
-            Dim ct As Integer = 0
-
             If Not exception.Data.Contains(dataKey) Then
                 exception.Data.Add(dataKey, dataValue)
             Else
                 Dim tempDataKey As String = dataKey
                 For i As Integer = 0 To exception.Data.Count
-                    If Not exception.Data.Contains(dataKey.ToString + i.ToString) Then
+                    If Not exception.Data.Contains(dataKey + i.ToString) Then
                         tempDataKey = tempDataKey + i.ToString
-                    Else
-                        ct = i
                     End If
                 Next
                 If Not exception.Data.Contains(tempDataKey) Then

@@ -105,8 +105,8 @@ Public Module FormattingExtensions
                 Dim dateRegex As New Text.RegularExpressions.Regex("[0-9]{2}\.[0-9]{2}\.[0-9]{2,4}")
                 If dateRegex.IsMatch(itemToFormat) Then
                     Dim match As String = dateRegex.Match(itemToFormat).Value
-                    Dim extractedDate As Date? = New Date?(Date.Now)
-                    If DateTime.TryParse(match, extractedDate) Then Return extractedDate.Value.ToString("MM/dd/yyyy")
+                    Dim extractedDate As Date
+                    If DateTime.TryParse(match, extractedDate) Then Return extractedDate.ToString("MM/dd/yyyy")
                 End If
             End If
         End If
@@ -277,8 +277,7 @@ Public Module FormattingExtensions
     Public Function Suffixed(ByVal value As Integer) As String
         ' Zero and negative values are returned without a suffix.
         If value > 0 Then
-            Const includeSuffix As Boolean = True
-            Select Case includeSuffix
+            Select Case True
                 ' Select Case True takes the first branch that holds, so the 11–13 test must stay
                 ' ahead of the last-digit tests. That gives 11th, 112th and 113th, but 21st, 22nd
                 ' and 23rd.

@@ -49,8 +49,7 @@ Public Module NullableExtensions
         If nullable.HasValue Then
             Return nullable.Value
         Else
-            ' New Integer is 0.
-            Return New Integer
+            Return 0
         End If
     End Function
 

@@ -9,11 +9,10 @@ Public Module ValidatingExtensions
     <System.Runtime.CompilerServices.Extension>
     Public Function IsInteger(value As String) As Boolean
         If String.IsNullOrEmpty(value) Then Return False
-        Dim checkValue = value
         Dim tempValue = 0
         ' Parses with the current culture and allows surrounding whitespace. Values outside the
         ' Integer range, such as "2147483648", give False.
-        Return Integer.TryParse(checkValue, tempValue)
+        Return Integer.TryParse(value, tempValue)
     End Function
 
     ''' <summary>
@@ -28,13 +27,9 @@ Public Module ValidatingExtensions
         ' Nothing is never a valid date.
         If dateValue Is Nothing OrElse Not dateValue.HasValue Then Return False
 
-        Const DAYS_INT = 1
-
         ' The upper bound is midnight at the start of 9999-12-31. Any later time on that day
         ' compares greater and fails.
-        Dim isValid As Boolean? = dateValue <= New Date(9999, 12, 31)
-        isValid = If(dateValue.Value >= New Date(1753, 1, DAYS_INT), isValid, False)
-        Return isValid.GetValueOrDefault()
+        Return dateValue.Value >= New Date(1753, 1, 1) AndAlso dateValue.Value <= New Date(9999, 12, 31)
     End Function
 
 End Module
