@@ -29,44 +29,44 @@ Public Class RepositoryTests
 
     <Fact>
     Public Sub OptionsAreReadChangedAndDeleted()
-        StandInDatabase.AddOption("j3.copies", "3")
-        StandInDatabase.AddOption("j3.printer", "front", 7)
+        StandInDatabase.AddOption("print.copies", "3")
+        StandInDatabase.AddOption("print.printer", "front", 7)
         Dim options = Repository.Options
-        Assert.Equal("3", options("j3.copies"))
-        Assert.Equal(3, options.GetValueFromOptions(Of Integer)("j3.copies"))
-        Assert.Equal("front", options.GetValueFromOptions(7, "j3.printer"))
-        Assert.Equal("front", options.GetValueFromOptions(Of String)(7, "j3.printer"))
+        Assert.Equal("3", options("print.copies"))
+        Assert.Equal(3, options.GetValueFromOptions(Of Integer)("print.copies"))
+        Assert.Equal("front", options.GetValueFromOptions(7, "print.printer"))
+        Assert.Equal("front", options.GetValueFromOptions(Of String)(7, "print.printer"))
 
-        options.ChangeOptionsValue("4", "j3.copies", "clerk")
-        Assert.Equal("4", options.GetValueFromOptions("j3.copies"))
-        Assert.Equal("clerk", StandInDatabase.Execute("SELECT LastModifiedBy FROM Options WHERE OptionKey = 'j3.copies'"))
-        options.ChangeOptionsValue("back", "j3.printer", 7, "clerk")
-        Assert.Equal("back", options.GetValueFromOptions(7, "j3.printer"))
+        options.ChangeOptionsValue("4", "print.copies", "clerk")
+        Assert.Equal("4", options.GetValueFromOptions("print.copies"))
+        Assert.Equal("clerk", StandInDatabase.Execute("SELECT LastModifiedBy FROM Options WHERE OptionKey = 'print.copies'"))
+        options.ChangeOptionsValue("back", "print.printer", 7, "clerk")
+        Assert.Equal("back", options.GetValueFromOptions(7, "print.printer"))
 
-        options.DeleteOptionRow("j3.copies")
-        Assert.Null(options("j3.copies"))
+        options.DeleteOptionRow("print.copies")
+        Assert.Null(options("print.copies"))
     End Sub
 
     <Fact>
     Public Sub MissingOrUnreadableOptionsGiveDefaults()
-        StandInDatabase.AddOption("branch.word", "abc")
-        StandInDatabase.AddOption("branch.user", "mine", 1)
-        Assert.Null(Repository.Options.GetValueFromOptions("branch.none"))
-        Assert.Equal(0, Repository.Options.GetValueFromOptions(Of Integer)("branch.none"))
-        Assert.Equal(0, Repository.Options.GetValueFromOptions(Of Integer)("branch.word"))
-        Assert.Null(Repository.Options.GetValueFromOptions(2, "branch.user"))
+        StandInDatabase.AddOption("print.margin", "abc")
+        StandInDatabase.AddOption("print.tray", "mine", 1)
+        Assert.Null(Repository.Options.GetValueFromOptions("print.none"))
+        Assert.Equal(0, Repository.Options.GetValueFromOptions(Of Integer)("print.none"))
+        Assert.Equal(0, Repository.Options.GetValueFromOptions(Of Integer)("print.margin"))
+        Assert.Null(Repository.Options.GetValueFromOptions(2, "print.tray"))
     End Sub
 
     <Fact>
     Public Sub ChangesAndDeletesReachOneUserOrEveryRow()
-        StandInDatabase.AddOption("branch.tray", "1", 1)
-        StandInDatabase.AddOption("branch.tray", "1", 2)
-        Repository.Options.ChangeOptionsValue("2", "branch.tray", 2, "clerk")
-        Assert.Equal({"1", "2"}, {Repository.Options.GetValueFromOptions(1, "branch.tray"), Repository.Options.GetValueFromOptions(2, "branch.tray")})
-        Repository.Options.ChangeOptionsValue("3", "branch.tray", "clerk")
-        Assert.Equal({"3", "3"}, {Repository.Options.GetValueFromOptions(1, "branch.tray"), Repository.Options.GetValueFromOptions(2, "branch.tray")})
-        Repository.Options.DeleteOptionRow("branch.tray")
-        Assert.Equal(0, CInt(StandInDatabase.Execute("SELECT COUNT(*) FROM Options WHERE OptionKey = 'branch.tray'")))
+        StandInDatabase.AddOption("print.bin", "1", 1)
+        StandInDatabase.AddOption("print.bin", "1", 2)
+        Repository.Options.ChangeOptionsValue("2", "print.bin", 2, "clerk")
+        Assert.Equal({"1", "2"}, {Repository.Options.GetValueFromOptions(1, "print.bin"), Repository.Options.GetValueFromOptions(2, "print.bin")})
+        Repository.Options.ChangeOptionsValue("3", "print.bin", "clerk")
+        Assert.Equal({"3", "3"}, {Repository.Options.GetValueFromOptions(1, "print.bin"), Repository.Options.GetValueFromOptions(2, "print.bin")})
+        Repository.Options.DeleteOptionRow("print.bin")
+        Assert.Equal(0, CInt(StandInDatabase.Execute("SELECT COUNT(*) FROM Options WHERE OptionKey = 'print.bin'")))
     End Sub
 
     <Fact>
