@@ -185,8 +185,8 @@ Public Module FormattingExtensions
                 retval = ""
             End If
         Else
-            Dim timeN As String = ""
-            Dim timeNColon As String = ""
+            Dim Seconds As String = ""
+            Dim HoursAndMinutes As String = ""
             If (timeToFormat.IndexOf(":") > 0) And (timeToFormat.IndexOf("am") + timeToFormat.IndexOf("AM") +
                 timeToFormat.IndexOf("pm") + timeToFormat.IndexOf("PM")) > 0 And timeToFormat.Length >= 7 And timeToFormat.Length < 10 And
                 timeToFormat.IndexOf(":") = timeToFormat.LastIndexOf(":") Then
@@ -203,11 +203,11 @@ Public Module FormattingExtensions
                 Modifier = Right(timeToFormat, 2).ToUpper
 
                 timeToFormat = timeToFormat.Substring(0, timeToFormat.Length - 2).TrimEnd()
-                timeN = Right(timeToFormat, (timeToFormat.Length) - (timeToFormat.LastIndexOf(":") + 1))
-                timeNColon = timeToFormat.Substring(0, timeToFormat.Length - (timeN.Length + 1))
+                Seconds = Right(timeToFormat, timeToFormat.Length - (timeToFormat.LastIndexOf(":") + 1))
+                HoursAndMinutes = timeToFormat.Substring(0, timeToFormat.Length - (Seconds.Length + 1))
 
-                Hours = Left(timeNColon, timeNColon.IndexOf(":"))
-                Minutes = Mid(timeNColon, timeNColon.IndexOf(":") + 2, 2)
+                Hours = Left(HoursAndMinutes, HoursAndMinutes.IndexOf(":"))
+                Minutes = Mid(HoursAndMinutes, HoursAndMinutes.IndexOf(":") + 2, 2)
 
             End If
             ' A plain H:MM or HH:MM time gets zero seconds, so the digit-only cases below never read it.
@@ -216,24 +216,24 @@ Public Module FormattingExtensions
             If (timeToFormat.Length = 5) Then
                 Hours = Left(timeToFormat, 1)
                 Minutes = Mid(timeToFormat, 2, 2)
-                timeN = Right(timeToFormat, 2)
+                Seconds = Right(timeToFormat, 2)
             End If
             If (timeToFormat.Length = 6 And timeToFormat.IndexOf(":") < 0) Then
                 Hours = Left(timeToFormat, 2)
                 Minutes = Mid(timeToFormat, 3, 2)
-                timeN = Right(timeToFormat, 2)
+                Seconds = Right(timeToFormat, 2)
             End If
 
             If (timeToFormat.Length = 7 And timeToFormat.LastIndexOf(":") = 4) Then
                 Hours = Left(timeToFormat, 1)
                 Minutes = Mid(timeToFormat, 3, 2)
-                timeN = Right(timeToFormat, 2)
+                Seconds = Right(timeToFormat, 2)
             End If
 
             If (timeToFormat.Length = 8 And timeToFormat.LastIndexOf(":") = 5) Then
                 Hours = Left(timeToFormat, 2)
                 Minutes = Mid(timeToFormat, 4, 2)
-                timeN = Right(timeToFormat, 2)
+                Seconds = Right(timeToFormat, 2)
             End If
 
 
@@ -252,7 +252,7 @@ Public Module FormattingExtensions
                     End If
                 End If
 
-                retval = Hours & ":" & Minutes & ":" & timeN & " " & Modifier
+                retval = Hours & ":" & Minutes & ":" & Seconds & " " & Modifier
 
             Else
                 retval = ""
